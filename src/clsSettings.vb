@@ -81,7 +81,8 @@ Public Class clsSettings
         'Read AppSettings.
         Dim DT As DataTable = Nothing, DT2 As DataTable = Nothing, sSlxDR As DataRow, sSQL As String = ""
         sSQL = "SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat='AppSettings'"
-        ExecSQLDR(sSQL, DT, ErrMsg)
+        ' A read that fails tells nothing of which rows exist, so no missing row is created.
+        If ExecSQLDR(sSQL, DT, ErrMsg) < 0 Then InitMissingValuesInDB = False
 
         For Each Sett As DataRow In DT.Rows
             Select Case UCase(NZStr(Sett("LookupKey"), ""))
@@ -106,7 +107,7 @@ Public Class clsSettings
         ' LIKE '%<index>' matches every key ending in the index, so index 1 also returns
         ' "SMSBatchSize11"; the Select Case below keeps only exact name plus index matches.
         sSQL = "SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat='SMSSvcConfig' AND LookupKey LIKE '%" & iCtcIndex & "'"
-        ExecSQLDR(sSQL, DT2, ErrMsg)
+        If ExecSQLDR(sSQL, DT2, ErrMsg) < 0 Then InitMissingValuesInDB = False
         For Each sSlxDR In DT2.Rows
             ' Keys are upper-cased before matching, so the database spelling of a key's case does
             ' not matter.
@@ -263,7 +264,7 @@ L0:
     End Function
     ''' <summary>
     ''' A passed-in table is filled as is, not cleared, so rows add to what it already holds;
-    ''' returns 0 on any error.
+    ''' returns -1 on any error.
     ''' </summary>
     Private Function ExecSQLDR(ByVal strSQL As String, ByRef DT As DataTable, ByRef SQLErr As String) As Integer
         On Error GoTo L1
@@ -277,7 +278,7 @@ L0:
         adp = Nothing
         Return iRes
 L1:
-        iRes = 0
+        iRes = -1
         SQLErr &= IIf(Len(SQLErr) > 0, vbCrLf, "") _
                & strSQL & vbTab & "ErNo/Msg: " & Err.Number & "/" & Err.Description
         GoTo L0

@@ -138,7 +138,7 @@ Public Class SettingsTests
         Dim ErrMsg As String = ""
         Dim S As New clsSettings("Data Source=127.0.0.1," & Port & ";User ID=sa;Password=any;Connect Timeout=2", 1, InitMissingValuesInDB:=True, ErrMsg:=ErrMsg)
         Assert.Contains("SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat='AppSettings'" & vbTab & "ErNo/Msg: ", ErrMsg)
-        Assert.Contains("clsSettings.RefreshSettingsFromDB() Err ", ErrMsg)
+        Assert.DoesNotContain("Lookup Values Missing & Created", ErrMsg)
         Assert.Equal(5, S.SMSBatchSize)
         Assert.True(S.Initialized)
     End Sub
