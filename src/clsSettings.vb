@@ -79,7 +79,7 @@ Public Class clsSettings
         End If
 
         'Read AppSettings.
-        Dim DT As DataTable = Nothing, DT2 As DataTable = Nothing, sSlxDR As DataRow, sSQL As String = ""
+        Dim DT As DataTable = Nothing, DT2 As DataTable = Nothing, SvcConfigDR As DataRow, sSQL As String = ""
         sSQL = "SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat='AppSettings'"
         ' A read that fails tells nothing of which rows exist, so no missing row is created.
         If ExecSQLDR(sSQL, DT, ErrMsg) < 0 Then InitMissingValuesInDB = False
@@ -108,54 +108,54 @@ Public Class clsSettings
         ' "SMSBatchSize11"; the Select Case below keeps only exact name plus index matches.
         sSQL = "SELECT LookupKey, Description FROM tblCtcLookup WHERE LookupCat='SMSSvcConfig' AND LookupKey LIKE '%" & iCtcIndex & "'"
         If ExecSQLDR(sSQL, DT2, ErrMsg) < 0 Then InitMissingValuesInDB = False
-        For Each sSlxDR In DT2.Rows
+        For Each SvcConfigDR In DT2.Rows
             ' Keys are upper-cased before matching, so the database spelling of a key's case does
             ' not matter.
-            Select Case UCase(NZStr(sSlxDR("LookupKey"), ""))
+            Select Case UCase(NZStr(SvcConfigDR("LookupKey"), ""))
                 Case "SMSBATCHSIZE" & iCtcIndex
-                    SMSBatchSize = NZInt(sSlxDR("Description"), 0)
+                    SMSBatchSize = NZInt(SvcConfigDR("Description"), 0)
                     If InitMissingValuesInDB Then htSvcConfigMissingValues.Remove("SMSSvcConfig|SMSBatchSize" & iCtcIndex)
                 Case "SENDDELAYMS" & iCtcIndex
-                    SendDelayMS = NZInt(sSlxDR("Description"), 0)
+                    SendDelayMS = NZInt(SvcConfigDR("Description"), 0)
                     If InitMissingValuesInDB Then htSvcConfigMissingValues.Remove("SMSSvcConfig|SendDelayMS" & iCtcIndex)
                 Case "TRANSPORTTYPE" & iCtcIndex
-                    TransportType = NZStr(sSlxDR("Description"), "")
+                    TransportType = NZStr(SvcConfigDR("Description"), "")
                     If InitMissingValuesInDB Then htSvcConfigMissingValues.Remove("SMSSvcConfig|TransportType" & iCtcIndex)
                 Case "USERNAME" & iCtcIndex
-                    Username = NZStr(sSlxDR("Description"), "")
+                    Username = NZStr(SvcConfigDR("Description"), "")
                     If InitMissingValuesInDB Then htSvcConfigMissingValues.Remove("SMSSvcConfig|Username" & iCtcIndex)
                 Case "PASSWORD" & iCtcIndex
-                    Password = NZStr(sSlxDR("Description"), "")
+                    Password = NZStr(SvcConfigDR("Description"), "")
                     If InitMissingValuesInDB Then htSvcConfigMissingValues.Remove("SMSSvcConfig|Password" & iCtcIndex)
                 Case "TRANSPORTURL" & iCtcIndex
-                    TransportURL = NZStr(sSlxDR("Description"), "")
+                    TransportURL = NZStr(SvcConfigDR("Description"), "")
                     If InitMissingValuesInDB Then htSvcConfigMissingValues.Remove("SMSSvcConfig|TransportURL" & iCtcIndex)
                 Case "TRANSPORTVARA" & iCtcIndex
-                    TransportVarA = NZStr(sSlxDR("Description"), "")
+                    TransportVarA = NZStr(SvcConfigDR("Description"), "")
                     If InitMissingValuesInDB Then htSvcConfigMissingValues.Remove("SMSSvcConfig|TransportVarA" & iCtcIndex)
                 Case "TRANSPORTVARB" & iCtcIndex
-                    TransportVarB = NZStr(sSlxDR("Description"), "")
+                    TransportVarB = NZStr(SvcConfigDR("Description"), "")
                     If InitMissingValuesInDB Then htSvcConfigMissingValues.Remove("SMSSvcConfig|TransportVarB" & iCtcIndex)
                 Case "TRANSPORTVARC" & iCtcIndex
-                    TransportVarC = NZStr(sSlxDR("Description"), "")
+                    TransportVarC = NZStr(SvcConfigDR("Description"), "")
                     If InitMissingValuesInDB Then htSvcConfigMissingValues.Remove("SMSSvcConfig|TransportVarC" & iCtcIndex)
 
                 Case "DONOTSEND_STARTTIME" & iCtcIndex
                     ' A fixed date is prefixed so only the time of day varies, e.g. "22:30" gives
                     ' 1 Jan 2000 22:30; an unparseable value leaves the 1 Jan 2000 default.
-                    DoNotSend_StartTime = NZDate("1 Jan 2000 " & sSlxDR("Description"), #1/1/2000#)
+                    DoNotSend_StartTime = NZDate("1 Jan 2000 " & SvcConfigDR("Description"), #1/1/2000#)
                     If InitMissingValuesInDB Then htSvcConfigMissingValues.Remove("SMSSvcConfig|DoNotSend_StartTime" & iCtcIndex)
                 Case "DONOTSEND_ENDTIME" & iCtcIndex
-                    DoNotSend_EndTime = NZDate("1 Jan 2000 " & sSlxDR("Description"), #1/1/2000#)
+                    DoNotSend_EndTime = NZDate("1 Jan 2000 " & SvcConfigDR("Description"), #1/1/2000#)
                     If InitMissingValuesInDB Then htSvcConfigMissingValues.Remove("SMSSvcConfig|DoNotSend_EndTime" & iCtcIndex)
                 Case "DONOTSEND_ALLOWSINGLEMSGS" & iCtcIndex
-                    DoNotSend_AllowSingleMsgs = NZInt(sSlxDR("Description"), 0) <> 0
+                    DoNotSend_AllowSingleMsgs = NZInt(SvcConfigDR("Description"), 0) <> 0
                     If InitMissingValuesInDB Then htSvcConfigMissingValues.Remove("SMSSvcConfig|DoNotSend_AllowSingleMsgs" & iCtcIndex)
 
                 ' Not listed in the missing-values table, so this key is read when present but
                 ' never inserted.
                 Case "SERVICELISTENPORT" & iCtcIndex
-                    UDPPort = NZInt(sSlxDR("Description"), 0)
+                    UDPPort = NZInt(SvcConfigDR("Description"), 0)
 
             End Select
         Next
