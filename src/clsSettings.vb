@@ -43,8 +43,8 @@ Public Class clsSettings
     Public Sub RefreshSettingsFromDB(Optional ByVal InitMissingValuesInDB As Boolean = False,
                                      Optional ByRef ErrMsg As String = "")
         ' Errors here, including a connection that fails to open inside the helpers, are routed to
-        ' L0.
-        On Error GoTo L0
+        ' ErrHandler.
+        On Error GoTo ErrHandler
 
         ' Reset first so the flag reads False while a refresh is in progress.
         Initialized = False
@@ -193,7 +193,7 @@ Public Class clsSettings
         Initialized = True
         Exit Sub
 
-L0:
+ErrHandler:
         ErrMsg &= IIf(Len(ErrMsg) > 0, vbCrLf, "") _
                & "clsSettings.RefreshSettingsFromDB() Err " & Err.Number & ": " & Err.Description
         ' Any error appends to ErrMsg and execution continues with the following statement, so the
@@ -267,21 +267,21 @@ L0:
     ''' returns -1 on any error.
     ''' </summary>
     Private Function ExecSQLDR(ByVal strSQL As String, ByRef DT As DataTable, ByRef SQLErr As String) As Integer
-        On Error GoTo L1
+        On Error GoTo ErrHandler
 
         Dim adp As SqlDataAdapter = New SqlDataAdapter(strSQL, ConnStr)
         If DT Is Nothing Then DT = New DataTable
 
         Dim iRes As Integer = adp.Fill(DT)
 
-L0:
+CleanUp:
         adp = Nothing
         Return iRes
-L1:
+ErrHandler:
         iRes = -1
         SQLErr &= IIf(Len(SQLErr) > 0, vbCrLf, "") _
                & strSQL & vbTab & "ErNo/Msg: " & Err.Number & "/" & Err.Description
-        GoTo L0
+        GoTo CleanUp
 
     End Function
 
