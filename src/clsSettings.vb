@@ -173,8 +173,8 @@ Public Class clsSettings
             For Each sVar In htSvcConfigMissingValues.Keys
                 ' SQLQuotes defaults to DBStringN, giving N'...' with embedded single quotes
                 ' doubled.
-                LookupCat = SQLQuotes(Split(sVar.ToString(), "|")(0))
-                LookupKey = SQLQuotes(Split(sVar.ToString(), "|")(1))
+                LookupCat = SQLQuotes(Split(sVar, "|")(0))
+                LookupKey = SQLQuotes(Split(sVar, "|")(1))
                 sVarValues = SQLQuotes(htSvcConfigMissingValues(sVar))
 
                 ' All missing entries go into one batch run by a single call; DispOrder is always
@@ -290,11 +290,10 @@ ErrHandler:
     ''' equivalents.
     ''' </summary>
     Private Function ReplaceWordSpecialChar(ByVal strText As String) As String
-        Dim lsResult As String = Replace(Replace( _
-                                 Replace(Replace(Replace( _
-                                 Replace(strText, Chr(145), "'"), Chr(146), "'"), Chr(147), Chr(34)), _
-                                 Chr(148), Chr(34)), Chr(149), "o"), Chr(150), "-")
-        Return lsResult
+        Return Replace(Replace( _
+               Replace(Replace(Replace( _
+               Replace(strText, Chr(145), "'"), Chr(146), "'"), Chr(147), Chr(34)), _
+               Chr(148), Chr(34)), Chr(149), "o"), Chr(150), "-")
     End Function
     ''' <summary>
     ''' Types not handled in the Select return an empty string; DBFunction returns the value
