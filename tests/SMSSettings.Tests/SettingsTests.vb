@@ -1,4 +1,4 @@
-' The jobs of clsSettings, each against the SQL Server stand-in started in-process on a free port
+' What clsSettings does, each part against the SQL Server stand-in started in-process on a free port
 ' with a new SQLite database file made from src/tblCtcLookup.sql; rows are set up in that file.
 Public Class SettingsTests
     Private ReadOnly DbFile As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".db")
